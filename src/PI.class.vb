@@ -857,14 +857,14 @@ Public Class PreProcessorPlugin
                          </Row>
 
                 ' With CalculateSPAndStdCost off, the row is sent without the four selling prices,
-                ' StkStdCost and StkNomCOGS. StkNomCOGS stays in the InsertOnlyFieldList string.
+                ' StkStdCost and StkProtectedMargin.
                 If oCalculation.CalculateSPAndStdCost = False Then
                     oStock.Elements("StkSelling1").Remove()
                     oStock.Elements("StkSelling2").Remove()
                     oStock.Elements("StkSelling3").Remove()
                     oStock.Elements("StkSelling4").Remove()
                     oStock.Elements("StkStdCost").Remove()
-                    oStock.Elements("StkNomCOGS").Remove()
+                    oStock.Elements("StkProtectedMargin").Remove()
                 End If
 
                 ' A blank manufacturers_name leaves NewBUID empty, so no StkBrand is added.
@@ -1174,6 +1174,63 @@ Public Class PreProcessorPlugin
         Using oFORM As New frmGenerateChangesReport With {._pricing = Me}
             oFORM.ShowDialog()
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Compares the Stocks rows that an import of oDataStream (Nothing reads the configured source)
+    ''' would write with the stock cards of the same StkCode in the database, and writes every new
+    ''' article and changed price to a CSV file in a new CreatedFiles subfolder.
+    ''' </summary>
+    Friend Sub GenerateChangesReport(oDataStream As IO.StreamReader, oProgressBar As ProgressBar)
+        Try
+            Dim oStocks As XElement = PreProcessData(oDataStream, Nothing, "")("Stocks")
+            Dim oIBSCon As IBS_DAL.IBSDataContext = IBSSettings.SettingsLibrary.GetDataConnection(True, False, "")
+            Dim oLines As New List(Of String) From {"StkCode,Field,Old,New"}
+            Dim Changes As Integer = 0
+
+            oProgressBar.Maximum = oStocks.<Row>.Count
+            For Each oRow As XElement In oStocks.<Row>
+                Dim StkCode As String = oRow.<StkCode>.Value
+                Dim oStock As IBS_DAL.Stock = (From f In oIBSCon.Stocks Where StkCode.Equals(f.StkCode, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault
+                If oStock Is Nothing Then
+                    oLines.Add("{0},New Article,,".FormatWith(StkCode))
+                    Changes += 1
+                Else
+                    ' Prices left out of the row (CalculateSPAndStdCost = False) are not compared.
+                    For Each oPrice As XElement In oRow.Elements.Where(Function(f) {"StkSelling1", "StkSelling2", "StkSelling3", "StkSelling4", "StkStdCost"}.Contains(f.Name.LocalName))
+                        Dim OldValue As Decimal = CDec(CallByName(oStock, oPrice.Name.LocalName, CallType.Get))
+                        If OldValue <> CDec(oPrice) Then
+                            oLines.Add(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3}", StkCode, oPrice.Name.LocalName, OldValue, CDec(oPrice)))
+                            Changes += 1
+                        End If
+                    Next
+                End If
+                oProgressBar.Value += 1
+            Next
+
+            Dim di = oApp.AppFilesAndFolders.Folder(clsAppFilesAndFoldersNoApp.enumAppFolder.CreatedFiles, Nothing).GetUniqueSubDir()
+            MakeSureDirectoryExists(di)
+            IO.File.WriteAllLines(di.CombineFile("ChangesReport.csv").FullName, oLines)
+
+            Dim oDiagMessage As New J2Dialogue.myDialogueMessage
+            oDiagMessage.Buttons = J2Dialogue.DialogueButtons.OK
+            oDiagMessage.Icon = J2Dialogue.DialogueIcon.Information
+            oDiagMessage.MessageText = $"{Changes} changes found!"
+            Dim oLink = New myLinkLabel With {.Text = "Report Directory"}
+            oLink.Links(0).LinkData = di.FullName
+            oDiagMessage.MessageObjects.Add(oLink)
+            J2Dialogue.GenDialogue(oDiagMessage)
+        Catch oMyAppException As J2Errors.myAppException
+            J2Dialogue.ErrorMsg(oMyAppException.Message, "", Nothing, J2Dialogue.DialogueIcon.Error)
+        Catch oException As Exception
+            Dim oEventLog As EventLog = Nothing
+            J2Errors.LogError(oException, oEventLog, 0)
+            J2Dialogue.ErrorMsg($"Application {oApp.AppName} captured an exception while{Environment.NewLine}generating the changes report!", "", Nothing, J2Dialogue.DialogueIcon.Error)
+            If DebugMode() OrElse oApp.UserInfo.IsDealer Then
+                J2Dialogue.ErrorMsg(oException.Message, "", Nothing, J2Dialogue.DialogueIcon.Error)
+                If DebugMode() Then Debugger.Break()
+            End If
+        End Try
     End Sub
 
 #End Region

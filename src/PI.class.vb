@@ -421,6 +421,8 @@ Public Class PreProcessorPlugin
                              <StkSelling4><%= Selling4 %></StkSelling4>
                              <StkStdCost><%= PriceRRP %></StkStdCost>
                          </Row>
+                ' With CalculateSPAndStdCost off, the row is sent without the four selling prices and StkStdCost.
+                If oSPCalc.CalculateSPAndStdCost = False Then oStock.Elements.Where(Function(f) f.Name.LocalName.StartsWith("StkSelling") OrElse f.Name.LocalName = "StkStdCost").Remove()
                 oStocks.Add(oStock)
 
             Catch ex As CambiumException

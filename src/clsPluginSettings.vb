@@ -72,6 +72,10 @@ Public Class clsPluginSettings
     <Description("Get Images takes stock created on or after this date.")>
     Public Property LastStockImageDownload As Date = DateTimePicker.MinimumDateTime
 
+    <Description("Address that Get Images downloads the stock images from; the image name is appended."),
+     DefaultValue("https://www.zalleto-italia.it/sito/images/items/")>
+    Public Property ImagesURL As String = "https://www.zalleto-italia.it/sito/images/items/"
+
     Public Shared Function DeserializeFromXML(XML As String) As clsPluginSettings
         Using oReader As New IO.StringReader(XML)
             Return CType(New XmlSerializer(GetType(clsPluginSettings)).Deserialize(oReader), clsPluginSettings)

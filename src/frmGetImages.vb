@@ -31,6 +31,7 @@ Public Class frmGetImages
             End If
             ' The next run starts from the last successful save of this date.
             dtpDateFrom.Value = oSettings.LastStockImageDownload
+            _ImagesURL = oSettings.ImagesURL
         Catch oMyAppException As myAppException
             ErrorMsg(oMyAppException.Message, "", Nothing, DialogueIcon.Error)
         Catch oException As Exception
@@ -43,6 +44,7 @@ Public Class frmGetImages
             End If
         End Try
     End Sub
+    Private _ImagesURL As String = Nothing
     Private _TLCounters As myTraceListenerCounterIncrement = Nothing
     ''' <summary>
     ''' Holds a reference to the Trace Listener TraceListenerCounterIncrement
@@ -121,10 +123,11 @@ Public Class frmGetImages
                 Dim oParallelOptions As New ParallelOptions
                 oParallelOptions.MaxDegreeOfParallelism = oApp.AppSettings.General.MaxDegreeOfParallelism
                 oParallelOptions.CancellationToken = _CTS.Token
-                ' If the token is cancelled, ForEach throws OperationCanceledException after the
-                ' running bodies end. That lands in the outer Catch, which skips the summary and
-                ' the settings save.
-                Parallel.ForEach(oSupStkCodeImageNames, oParallelOptions,
+                ' The downloads run on a pool thread, so the timer can update the bar and Cancel can
+                ' be pressed meanwhile. If the token is cancelled, ForEach throws
+                ' OperationCanceledException after the running bodies end. That lands in the outer
+                ' Catch, which skips the summary and the settings save.
+                Await Task.Run(Sub() Parallel.ForEach(oSupStkCodeImageNames, oParallelOptions,
                                  Sub(oStkImages)
                                      Try
                                          ' A cancellation thrown inside the body is caught by
@@ -140,7 +143,7 @@ Public Class frmGetImages
                                              ' GetResponse throws on an HTTP error status. The
                                              ' rest of that code's images are then skipped, and
                                              ' the code counts as one error.
-                                             Using oResponse = System.Net.WebRequest.Create(New Uri($"{"https://www.zalleto-italia.it/sito/images/items/"}{ImageName}")).GetResponse
+                                             Using oResponse = System.Net.WebRequest.Create(New Uri($"{_ImagesURL}{ImageName}")).GetResponse
                                                  ' A length of zero, or -1 when no length is sent,
                                                  ' skips the image without counting an error.
                                                  If oResponse.ContentLength > 0 Then
@@ -178,7 +181,7 @@ Public Class frmGetImages
                                          Trace.WriteLine("StockImageErrors", "IncrementCounter")
                                          Trace.WriteLine(oE.GetFullErrorMessage(True), "Zalleto - Download Images")
                                      End Try
-                                 End Sub)
+                                 End Sub))
                 btnCancel.Visible = False
                 btnDone.Visible = True
                 Dim oDiagMessage As New myDialogueMessage

@@ -10,6 +10,7 @@ Public Class MenuJobTests
     Private ReadOnly _Host As New PluginHost(Nothing)
     Private ReadOnly _OldDirectory As String = Environment.CurrentDirectory
     Private ReadOnly _Acme As Guid = Guid.NewGuid
+    Private ReadOnly _Dialogues As New List(Of String)
 
     Public Sub New()
         ' CreatedFiles lies under the working directory.
@@ -49,7 +50,7 @@ Public Class MenuJobTests
     ''' the message loop, and each message dialogue is closed and kept as its texts and link.
     ''' </summary>
     Private Function RunMenu(Item As String, OnForm As Action(Of Form)) As List(Of String)
-        Dim Dialogues As New List(Of String)
+        _Dialogues.Clear()
         Dim Busy As Boolean = False
         Using oTimer As New Timer With {.Interval = 50}
             AddHandler oTimer.Tick,
@@ -58,7 +59,7 @@ Public Class MenuJobTests
                     Dim oDialogue = oForms.FirstOrDefault(Function(f) Not TypeOf f Is J2.myBaseForm)
                     If oDialogue IsNot Nothing Then
                         Dim oTexts = Descendants(oDialogue).Select(Function(c) If(TypeOf c Is LinkLabel, CStr(CType(c, LinkLabel).Links(0).LinkData), c.Text))
-                        Dialogues.Add(String.Join("|", oTexts.Where(Function(t) t <> "" AndAlso t <> "OK")))
+                        _Dialogues.Add(String.Join("|", oTexts.Where(Function(t) t <> "" AndAlso t <> "OK")))
                         oDialogue.DialogResult = DialogResult.OK
                     ElseIf oForms.Any AndAlso Not Busy Then
                         Busy = True
@@ -71,7 +72,7 @@ Public Class MenuJobTests
             oTimer.Start()
             _Host.Plugin.ContextMenuStrip.Items.Cast(Of ToolStripItem).Single(Function(i) i.Text = Item).PerformClick()
         End Using
-        Return Dialogues
+        Return _Dialogues.ToList
     End Function
 
     Private Shared Function Descendants(oControl As Control) As IEnumerable(Of Control)
@@ -82,13 +83,14 @@ Public Class MenuJobTests
         Return CType(oForm.Controls.Find(Name, True).Single, T)
     End Function
 
-    Private Shared Function ImageServer(Port As Integer) As HttpListener
+    Private Shared Function ImageServer(Port As Integer, Optional Delay As Integer = 0) As HttpListener
         Dim oServer As New HttpListener
         oServer.Prefixes.Add($"http://127.0.0.1:{Port}/")
         oServer.Start()
         Task.Run(Sub()
                      While oServer.IsListening
                          Dim oContext = oServer.GetContext
+                         Threading.Thread.Sleep(Delay)
                          Dim Name As String = oContext.Request.Url.AbsolutePath.TrimStart("/"c)
                          If Name.EndsWith(".jpg") AndAlso Not Name.StartsWith("missing") Then
                              oContext.Response.ContentType = "image/jpeg"
@@ -112,7 +114,7 @@ Public Class MenuJobTests
 
     <Fact>
     Public Sub GetImagesDownloadsThoseOfNewStockPerCode()
-        Dim Port As Integer = New Random().Next(20000, 40000)
+        Dim Port As Integer = PluginHost.FreePort
         WriteDatabase(Card("X1+a1.jpg+a2.jpg", #2026-03-01#), Card("Y2+missing.jpg", #2026-03-02#), Card("Z3+pic.gif", #2026-03-02#),
                       Card("OLD+old.jpg", #2026-01-01#), Card("NOBRAND+nb.jpg", #2026-03-01#, Guid.NewGuid))
         WriteSettings(#2026-02-01#, Port)
@@ -135,6 +137,30 @@ Public Class MenuJobTests
         Assert.Equal({"a1.jpg", "a2.jpg"}, oFolder.GetFiles("*", SearchOption.AllDirectories).Select(Function(f) f.Name).OrderBy(Function(n) n).ToArray)
         Assert.Equal("image a2.jpg", File.ReadAllText(Path.Combine(oFolder.FullName, "X1", "a2.jpg")))
         Assert.Equal(Date.Today, _Host.Settings.LastStockImageDownload)
+    End Sub
+
+    <Fact>
+    Public Sub GetImagesCanBeCancelledDuringTheRun()
+        Dim Port As Integer = PluginHost.FreePort
+        WriteDatabase(Enumerable.Range(1, 8).Select(Function(i) Card($"C{i}+c{i}.jpg", #2026-03-01#)).ToArray)
+        WriteSettings(#2026-02-01#, Port)
+        Dim oServer = ImageServer(Port, 300)
+        Dim Dialogues = RunMenu("Get Images",
+            Sub(oForm)
+                If Find(Of Button)(oForm, "btnGetImages").Enabled Then
+                    Find(Of Button)(oForm, "btnGetImages").PerformClick()
+                ElseIf Find(Of Button)(oForm, "btnCancel").Visible AndAlso Find(Of Button)(oForm, "btnCancel").Enabled Then
+                    Find(Of Button)(oForm, "btnCancel").PerformClick()
+                ElseIf _Dialogues.Any Then
+                    oForm.Close()
+                End If
+            End Sub)
+        oServer.Stop()
+
+        ' The cancelled run ends in the error handler: no summary, and the date stays.
+        Assert.Equal("Application Host captured an exception while" & Environment.NewLine & "getting Zalleto images!", Dialogues.Single)
+        Assert.InRange(New DirectoryInfo(Path.Combine(_Host.Folder.FullName, "CreatedFiles")).GetDirectories.Single.GetFiles("*", SearchOption.AllDirectories).Length, 0, 4)
+        Assert.Equal(#2026-02-01#, _Host.Settings.LastStockImageDownload)
     End Sub
 
     <Fact>

@@ -55,6 +55,13 @@ Friend Class PluginHost
         End Try
     End Function
 
+    Public Shared Function FreePort() As Integer
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        FreePort = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
+    End Function
+
     Public Function Warnings() As List(Of String)
         Return Messages.Where(Function(m) m.Severity = LogMessageEventArgs.enumSeverity.WARNING).Select(Function(m) m.Message).ToList
     End Function

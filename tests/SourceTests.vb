@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>Job 2: PreProcessData(Nothing, Nothing, ...) reads the price list and catalogue from the settings' FTPDirectory.</summary>
 Public Class SourceTests
     Private Shared Function ImportFrom(oHost As PluginHost, Directory As String) As Dictionary(Of String, XElement)
@@ -37,10 +34,7 @@ Public Class SourceTests
     Public Sub FTPServerWithTheServersSpellingOfTheName()
         Dim oHost As New PluginHost(Nothing)
         WriteSource(oHost, "Stock.CSV")
-        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
-        oListener.Start()
-        Dim Port As Integer = CType(oListener.LocalEndpoint, IPEndPoint).Port
-        oListener.Stop()
+        Dim Port As Integer = PluginHost.FreePort
         Using oServer = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -u zalleto -P secret -d ""{oHost.Folder.FullName}""") With {.UseShellExecute = False, .RedirectStandardError = True})
             Try
                 ' The server says it has started on standard error.

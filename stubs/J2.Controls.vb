@@ -80,6 +80,10 @@ Namespace J2
             Public Property Type As String
         End Class
 
+        Public Sub New()
+            Format = DateTimePickerFormat.Short
+        End Sub
+
         Public Property DefaultTS As TimeSpan
         Public Property ScrollBars As ScrollBars
         Public ReadOnly Property TextType As New clsTextType

@@ -5,7 +5,6 @@ Namespace J2
     Public Class User
         <Flags()>
         Public Enum UserLevelFlag
-            None = 0
             boolBrowse = 1
             boolEdit = 2
             boolData = 4
@@ -93,7 +92,6 @@ End Namespace
 
 Namespace J2.J2Dialogue
     Public Enum DialogueIcon
-        None
         Information
         Warning
         [Error]
@@ -105,7 +103,7 @@ Namespace J2.J2Dialogue
 
     Public Class myDialogueMessage
         Public Property MessageText As String = ""
-        Public Property Icon As DialogueIcon = DialogueIcon.None
+        Public Property Icon As DialogueIcon = DialogueIcon.Information
         Public Property Buttons As DialogueButtons = DialogueButtons.OK
         Public ReadOnly Property MessageObjects As New List(Of Control)
     End Class

@@ -8,7 +8,6 @@ Namespace J2BasePI
             INFORMATION
             SUCCESS
             WARNING
-            [ERROR]
         End Enum
 
         Public Property Message As String = ""

@@ -178,11 +178,7 @@ Public Class MenuJobTests
 
     <Fact>
     Public Sub ChangesReportListsNewArticlesAndChangedPrices()
-        Dim oSettings = StockImportTests.NewSettings(StockImportTests.AcmeCalculation())
-        oSettings.FTPDirectory = _Host.Folder.FullName
-        oSettings.FTPFileName = "stock.csv"
-        oSettings.FTPCatalogueFileName = "catalogue.csv"
-        _Host.SettingsXML = oSettings.SerializeToXML
+        _Host.SettingsXML = SourceTests.SourceSettings(_Host.Folder.FullName)
         StockImportTests.WriteStock(_Host, "stock.csv", "AB12;Changed;Acme;W-1;80;100;150;1;Audio;;;;;;", "CD34;Same;Acme;W-2;80;100;150;1;Audio;;;;;;",
                                     "EF56;New;Acme;W-3;80;100;150;1;Audio;;;;;;")
         StockImportTests.WriteCatalogue(_Host, "catalogue.csv")

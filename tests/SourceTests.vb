@@ -1,13 +1,18 @@
 ''' <summary>Job 2: PreProcessData(Nothing, Nothing, ...) reads the price list and catalogue from the settings' FTPDirectory.</summary>
 Public Class SourceTests
-    Private Shared Function ImportFrom(oHost As PluginHost, Directory As String) As Dictionary(Of String, XElement)
+    ''' <summary>Settings of the Acme calculation whose source is stock.csv and catalogue.csv in Directory.</summary>
+    Friend Shared Function SourceSettings(Directory As String) As String
         Dim oSettings = StockImportTests.NewSettings(StockImportTests.AcmeCalculation())
         oSettings.FTPDirectory = Directory
         oSettings.FTPFileName = "stock.csv"
         oSettings.FTPCatalogueFileName = "catalogue.csv"
         oSettings.FTPUserName = "zalleto"
         oSettings.FTPCredentialsPassword = "secret"
-        oHost.SettingsXML = oSettings.SerializeToXML
+        Return oSettings.SerializeToXML
+    End Function
+
+    Private Shared Function ImportFrom(oHost As PluginHost, Directory As String) As Dictionary(Of String, XElement)
+        oHost.SettingsXML = SourceSettings(Directory)
         Return oHost.Plugin.PreProcessData(Nothing, Nothing, "SUP1")
     End Function
 

@@ -469,7 +469,9 @@ Public Class PreProcessorPlugin
                     oRow.Add(<IPOrigFileName><%= oNode.Value.ToFileInfo.Name %></IPOrigFileName>)
                     ' The image is re-encoded as JPEG whatever its source format, then stored as
                     ' Base64 text.
-                    oRow.Add(<IPPhoto><%= Drawing.Image.FromFile(FilePath).ImageToBase64String(System.Drawing.Imaging.ImageFormat.Jpeg) %></IPPhoto>)
+                    Using oImage = Drawing.Image.FromFile(FilePath)
+                        oRow.Add(<IPPhoto><%= oImage.ImageToBase64String(System.Drawing.Imaging.ImageFormat.Jpeg) %></IPPhoto>)
+                    End Using
                 Else
                     Throw New Exception("Image file '{0}' not found!".FormatWith(FilePath))
                 End If

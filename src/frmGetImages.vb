@@ -87,8 +87,12 @@ Public Class frmGetImages
                          End Sub)
     End Sub
     Private Async Sub btnGetImages_Click(sender As Object, e As EventArgs) Handles btnGetImages.Click
+        Dim oTimer As System.Timers.Timer = Nothing
         Try
             btnGetImages.Enabled = False
+            ' The date is taken before the query, so stock created during the run is picked up by
+            ' the next one.
+            Dim QueryDate As Date = mod_DateTime.myGetDate()
             Dim oIBSCon As IBSDataContext = SettingsLibrary.GetDataConnection(True, False, "")
             ' This gives one row per photo record. Stock without an ExtraData row of type 6,
             ' subtype 3, or without an active brand, is left out.
@@ -116,7 +120,10 @@ Public Class frmGetImages
                                Where(Function(oTL) TypeOf (oTL) Is myTraceListenerCounterIncrement).Any Then
                     Trace.Listeners.Add(New myTraceListenerCounterIncrement)
                 End If
-                Dim oTimer As New System.Timers.Timer(200)
+                ' The listener outlives the form, so each run starts its own counts from zero.
+                TLCounters.Counters("StockImages") = 0D
+                TLCounters.Counters("StockImageErrors") = 0D
+                oTimer = New System.Timers.Timer(200)
                 AddHandler oTimer.Elapsed, AddressOf UpdateProgress
                 oTimer.Start()
                 _CTS = New CancellationTokenSource
@@ -213,8 +220,7 @@ Public Class frmGetImages
                         Else
                             Throw New Exception("Could not get Settigns for this Plugin!")
                         End If
-                        ' The stamp is taken after the dialogue closes, not when the query ran.
-                        oSettings.LastStockImageDownload = mod_DateTime.myGetDate()
+                        oSettings.LastStockImageDownload = QueryDate
                         oPluginSettingsEventArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.Save
                         oPluginSettingsEventArgs.SettingValue = oSettings.SerializeToXML()
                         oPI.RaiseSettingAction(oPluginSettingsEventArgs)
@@ -250,6 +256,11 @@ Public Class frmGetImages
                 ErrorMsg(oException.Message, "", Nothing, DialogueIcon.Error)
                 If DebugMode() Then Debugger.Break()
             End If
+        Finally
+            If oTimer IsNot Nothing Then oTimer.Dispose()
+            ' A run that ended without its summary, for no data, an error or Cancel, can be
+            ' started again.
+            If Not btnDone.Visible Then btnGetImages.Enabled = True
         End Try
     End Sub
 

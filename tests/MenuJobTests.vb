@@ -119,17 +119,16 @@ Public Class MenuJobTests
                       Card("OLD+old.jpg", #2026-01-01#), Card("NOBRAND+nb.jpg", #2026-03-01#, Guid.NewGuid))
         WriteSettings(#2026-02-01#, Port)
         Dim oServer = ImageServer(Port)
-        Dim Dialogues = RunMenu("Get Images",
-            Sub(oForm)
-                If Find(Of Button)(oForm, "btnGetImages").Enabled Then
-                    Assert.Equal(#2026-02-01#, Find(Of DateTimePicker)(oForm, "dtpDateFrom").Value.Date)
-                    Find(Of Button)(oForm, "btnGetImages").PerformClick()
-                ElseIf Find(Of Button)(oForm, "btnDone").Visible Then
-                    Assert.Equal(3, Find(Of ProgressBar)(oForm, "pbImages").Maximum)
-                    Find(Of Button)(oForm, "btnDone").PerformClick()
-                End If
-            End Sub)
-        oServer.Stop()
+        Dim OnForm = Sub(oForm As Form)
+                         If Find(Of Button)(oForm, "btnGetImages").Enabled Then
+                             Assert.Equal(#2026-02-01#, Find(Of DateTimePicker)(oForm, "dtpDateFrom").Value.Date)
+                             Find(Of Button)(oForm, "btnGetImages").PerformClick()
+                         ElseIf Find(Of Button)(oForm, "btnDone").Visible Then
+                             Assert.Equal(3, Find(Of ProgressBar)(oForm, "pbImages").Maximum)
+                             Find(Of Button)(oForm, "btnDone").PerformClick()
+                         End If
+                     End Sub
+        Dim Dialogues = RunMenu("Get Images", OnForm)
 
         Dim oFolder = New DirectoryInfo(Path.Combine(_Host.Folder.FullName, "CreatedFiles")).GetDirectories.Single
         Assert.Equal("2 images downloaded successfully!" & Environment.NewLine & "2 download Errors|" & oFolder.FullName, Dialogues.Single)
@@ -137,6 +136,11 @@ Public Class MenuJobTests
         Assert.Equal({"a1.jpg", "a2.jpg"}, oFolder.GetFiles("*", SearchOption.AllDirectories).Select(Function(f) f.Name).OrderBy(Function(n) n).ToArray)
         Assert.Equal("image a2.jpg", File.ReadAllText(Path.Combine(oFolder.FullName, "X1", "a2.jpg")))
         Assert.Equal(Date.Today, _Host.Settings.LastStockImageDownload)
+
+        ' A second run in the same session counts its own downloads only.
+        WriteSettings(#2026-02-01#, Port)
+        Assert.StartsWith("2 images downloaded successfully!" & Environment.NewLine & "2 download Errors|", RunMenu("Get Images", OnForm).Single)
+        oServer.Stop()
     End Sub
 
     <Fact>
@@ -147,12 +151,12 @@ Public Class MenuJobTests
         Dim oServer = ImageServer(Port, 300)
         Dim Dialogues = RunMenu("Get Images",
             Sub(oForm)
-                If Find(Of Button)(oForm, "btnGetImages").Enabled Then
+                If _Dialogues.Any Then
+                    oForm.Close()
+                ElseIf Find(Of Button)(oForm, "btnGetImages").Enabled Then
                     Find(Of Button)(oForm, "btnGetImages").PerformClick()
                 ElseIf Find(Of Button)(oForm, "btnCancel").Visible AndAlso Find(Of Button)(oForm, "btnCancel").Enabled Then
                     Find(Of Button)(oForm, "btnCancel").PerformClick()
-                ElseIf _Dialogues.Any Then
-                    oForm.Close()
                 End If
             End Sub)
         oServer.Stop()
@@ -169,7 +173,7 @@ Public Class MenuJobTests
         WriteSettings(#2026-04-01#, 1)
         Dim Dialogues = RunMenu("Get Images",
             Sub(oForm)
-                If Find(Of Button)(oForm, "btnGetImages").Enabled Then Find(Of Button)(oForm, "btnGetImages").PerformClick() Else oForm.Close()
+                If _Dialogues.Any Then oForm.Close() Else Find(Of Button)(oForm, "btnGetImages").PerformClick()
             End Sub)
         Assert.Equal({"No data selected!"}, Dialogues)
         Assert.False(Directory.Exists(Path.Combine(_Host.Folder.FullName, "CreatedFiles")) AndAlso Directory.GetDirectories(Path.Combine(_Host.Folder.FullName, "CreatedFiles")).Any)

@@ -112,7 +112,7 @@ Public Class PreProcessorPlugin
 
         Dim FTPDirectory As String = oPluginSettings.FTPDirectory
         Dim FTPFileName As String = oPluginSettings.FTPFileName
-        Dim FilePath As String = ""
+        Dim FileContents As String = ""
 
         If FTPDirectory.StartsWith("FTP", StringComparison.InvariantCultureIgnoreCase) = True Then
             ' A directory starting with "FTP" (any case) is treated as an FTP URI. Anything else
@@ -161,23 +161,23 @@ Public Class PreProcessorPlugin
             Using response As System.Net.WebResponse = request.GetResponse()
                 Using responseStream As IO.Stream = response.GetResponseStream()
                     ' Read it into a String, which has the data.
-                    FilePath = New IO.StreamReader(responseStream).ReadToEnd
+                    FileContents = New IO.StreamReader(responseStream).ReadToEnd
                 End Using
             End Using
         Else
             Dim oFileInfo As IO.FileInfo = New IO.DirectoryInfo(FTPDirectory).CombineFile(FTPFileName)
-            ' A missing local file leaves FilePath empty, so the caller gets a zero-length stream
+            ' A missing local file leaves FileContents empty, so the caller gets a zero-length stream
             ' rather than an error.
             If oFileInfo.Exists Then
                 Using oFStream As IO.FileStream = oFileInfo.OpenRead
-                    FilePath = oFStream.ReadToEnd
+                    FileContents = oFStream.ReadToEnd
                 End Using
             End If
         End If
 
         ' The text is re-encoded as UTF-8 so the caller's StreamReader sees a MemoryStream. That
         ' stream type is what the dispatch in PreProcessData sends to stock processing.
-        Return New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(FilePath))
+        Return New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(FileContents))
     End Function
 
     ''' <summary>
@@ -197,7 +197,7 @@ Public Class PreProcessorPlugin
 
         Dim FTPDirectory As String = oPluginSettings.FTPDirectory
         Dim FTPFileName As String = oPluginSettings.FTPCatalogueFileName
-        Dim FilePath As String = ""
+        Dim FileContents As String = ""
 
         If FTPDirectory.StartsWith("FTP", StringComparison.InvariantCultureIgnoreCase) = True Then
             Dim request As System.Net.WebRequest
@@ -242,19 +242,19 @@ Public Class PreProcessorPlugin
             Using response As System.Net.WebResponse = request.GetResponse()
                 Using responseStream As IO.Stream = response.GetResponseStream()
                     ' Read it into a String, which has the data.
-                    FilePath = New IO.StreamReader(responseStream).ReadToEnd
+                    FileContents = New IO.StreamReader(responseStream).ReadToEnd
                 End Using
             End Using
         Else
             Dim oFileInfo As IO.FileInfo = New IO.DirectoryInfo(FTPDirectory).CombineFile(FTPFileName)
             If oFileInfo.Exists Then
                 Using oFStream As IO.FileStream = oFileInfo.OpenRead
-                    FilePath = oFStream.ReadToEnd
+                    FileContents = oFStream.ReadToEnd
                 End Using
             End If
         End If
 
-        Return New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(FilePath))
+        Return New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(FileContents))
     End Function
 
     Private Function PreProcessCambiumData(oDataStream As System.IO.StreamReader, SupplierCode As String, RootDir As IO.DirectoryInfo) As System.Collections.Generic.Dictionary(Of String, XElement)
@@ -317,35 +317,28 @@ Public Class PreProcessorPlugin
                 End If
 
                 ' Worked example: NET 1,234.50 at rate 1.1 gives EndUser 1122.27. DealerDiscount
-                ' 20 gives StdCost 897.82, Freight 5% gives 44.89, and Landed is 1122.27 + 44.89 =
-                ' 1167.16. RRP with amount 10 and perc 25 is (897.82 + 44.89 + 10) * 1.25 =
-                ' 1190.89. A zero ExchangeRate throws DivideByZeroException, which the loop does
+                ' 20 gives CostAtSupplier 897.82, Freight 5% gives 44.89, and Landed is 1122.27 +
+                ' 44.89 = 1167.16. StdCost with amount 10 and perc 25 is (897.82 + 44.89 + 10) *
+                ' 1.25 = 1190.89. A zero ExchangeRate throws DivideByZeroException, which the loop does
                 ' not catch.
                 Dim EndUser_Price As Decimal = (NET_Price / ExchangeRate).NumRound(2)
-                Dim StdCost As Decimal = (EndUser_Price * (1 - (oSPCalc.DealerDiscount / 100))).NumRound(2)
-                Dim Freight As Decimal = ((StdCost * oSPCalc.Freight) / 100).NumRound(2)
+                Dim CostAtSupplier As Decimal = (EndUser_Price * (1 - (oSPCalc.DealerDiscount / 100))).NumRound(2)
+                Dim Freight As Decimal = ((CostAtSupplier * oSPCalc.Freight) / 100).NumRound(2)
                 Dim PriceLanded As Decimal = (EndUser_Price + Freight).NumRound(2)
-                Dim PriceRRP As Decimal = ((StdCost + Freight + oSPCalc.StdCostMarkupAmount) * (1 + (oSPCalc.StdCostMarkupPerc / 100))).NumRound(2)
+                Dim StdCost As Decimal = ((CostAtSupplier + Freight + oSPCalc.StdCostMarkupAmount) * (1 + (oSPCalc.StdCostMarkupPerc / 100))).NumRound(2)
 
-                Dim Selling1 As Decimal = Nothing
-                Dim Selling2 As Decimal = Nothing
-                Dim Selling3 As Decimal = Nothing
-                Dim Selling4 As Decimal = Nothing
-                Selling1 = 0
-                Selling2 = 0
-                Selling3 = 0
-                Selling4 = 0
+                Dim Selling1 As Decimal = 0
+                Dim Selling2 As Decimal = 0
+                Dim Selling3 As Decimal = 0
+                Dim Selling4 As Decimal = 0
 
-                ' The enum names and the values differ: StdCost selects PriceRRP (the value
-                ' written as StkStdCost), and CostAtSupplier selects the discounted StdCost
-                ' variable.
                 Select Case oSPCalc.SP1CalculatedOn
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.EndUserListPrice
                         Selling1 = EndUser_Price
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.StdCost
-                        Selling1 = PriceRRP
-                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
                         Selling1 = StdCost
+                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
+                        Selling1 = CostAtSupplier
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.LandedRRP
                         Selling1 = PriceLanded
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.NULL
@@ -362,9 +355,9 @@ Public Class PreProcessorPlugin
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.EndUserListPrice
                         Selling2 = EndUser_Price
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.StdCost
-                        Selling2 = PriceRRP
-                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
                         Selling2 = StdCost
+                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
+                        Selling2 = CostAtSupplier
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.LandedRRP
                         Selling2 = PriceLanded
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.NULL
@@ -378,9 +371,9 @@ Public Class PreProcessorPlugin
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.EndUserListPrice
                         Selling3 = EndUser_Price
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.StdCost
-                        Selling3 = PriceRRP
-                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
                         Selling3 = StdCost
+                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
+                        Selling3 = CostAtSupplier
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.LandedRRP
                         Selling3 = PriceLanded
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.NULL
@@ -394,9 +387,9 @@ Public Class PreProcessorPlugin
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.EndUserListPrice
                         Selling4 = EndUser_Price
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.StdCost
-                        Selling4 = PriceRRP
-                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
                         Selling4 = StdCost
+                    Case CambiumSellingPriceCalculation.enumCambiumPrice.CostAtSupplier
+                        Selling4 = CostAtSupplier
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.LandedRRP
                         Selling4 = PriceLanded
                     Case CambiumSellingPriceCalculation.enumCambiumPrice.NULL
@@ -409,17 +402,17 @@ Public Class PreProcessorPlugin
                 ' Fields named here go into InsertOnlyFieldList. Each selling price flagged
                 ' UpdateOnlyOnInsert is appended, e.g. SP2 flagged gives "..., StkNomWIP,
                 ' StkSelling2".
-                Dim CalculateSPOnlyIfNotExists As String = "StkUnitDivisible, StkNomCOGS, StkNomIncome, StkNomAsset, StkNomWIP" & (If(oSPCalc.SellingPrice1UpdateOnlyOnInsert = True, ", StkSelling1", "")) &
+                Dim InsertOnlyFieldList As String = "StkUnitDivisible, StkNomCOGS, StkNomIncome, StkNomAsset, StkNomWIP" & (If(oSPCalc.SellingPrice1UpdateOnlyOnInsert = True, ", StkSelling1", "")) &
                     (If(oSPCalc.SellingPrice2UpdateOnlyOnInsert = True, ", StkSelling2", "")) &
                     (If(oSPCalc.SellingPrice3UpdateOnlyOnInsert = True, ", StkSelling3", "")) &
                     (If(oSPCalc.SellingPrice4UpdateOnlyOnInsert = True, ", StkSelling4", ""))
-                oStock = <Row ImportType="Update" InsertOnlyFieldList=<%= CalculateSPOnlyIfNotExists %> FieldsNeedingTranslation="StkCateg">
+                oStock = <Row ImportType="Update" InsertOnlyFieldList=<%= InsertOnlyFieldList %> FieldsNeedingTranslation="StkCateg">
                              <StkCode><%= oRow(0).ToString.Trim.ToUpperInvariant %></StkCode>
                              <StkSelling1><%= Selling1 %></StkSelling1>
                              <StkSelling2><%= Selling2 %></StkSelling2>
                              <StkSelling3><%= Selling3 %></StkSelling3>
                              <StkSelling4><%= Selling4 %></StkSelling4>
-                             <StkStdCost><%= PriceRRP %></StkStdCost>
+                             <StkStdCost><%= StdCost %></StkStdCost>
                          </Row>
                 ' With CalculateSPAndStdCost off, the row is sent without the four selling prices and StkStdCost.
                 If oSPCalc.CalculateSPAndStdCost = False Then oStock.Elements.Where(Function(f) f.Name.LocalName.StartsWith("StkSelling") OrElse f.Name.LocalName = "StkStdCost").Remove()
@@ -515,10 +508,9 @@ Public Class PreProcessorPlugin
             DV.Sort = ("NAME")
         End If
 
-        ' RowCount here numbers StkCateg codes and SubCounter numbers StkGroup codes. sRow counts
-        ' CSV rows for messages.
-        Dim RowCount As Integer = 1
-        Dim SubCounter As Integer = 1
+        ' sRow counts CSV rows for messages.
+        Dim StkCategCounter As Integer = 1
+        Dim StkGroupCounter As Integer = 1
         Dim LastCode1 As String = ""
         Dim LastCode2 As String = ""
 
@@ -554,7 +546,7 @@ Public Class PreProcessorPlugin
                 ' dots first, so "12,50" is read like "12.50".
                 Dim NET_DealerPrice As Decimal = 9999.99D
                 If Decimal.TryParse(oRow("pricedealer").ToString.Replace(",", "."), NET_DealerPrice) = False Then NET_DealerPrice = 9999.99D
-                If CDbl(NET_DealerPrice) = 9999.99 Then
+                If NET_DealerPrice = 9999.99 Then
                     'SKIP!!!
                     Trace.WriteLine("Invalid Price Dealer for Article '{0}'!".FormatWith(oRow("products_model").ToString.Trim.ToUpperInvariant), "PI ICDE PreProcess")
                     Throw New ZalletoException() _
@@ -564,9 +556,9 @@ Public Class PreProcessorPlugin
                             .Severity = LogMessageEventArgs.enumSeverity.WARNING}}
                 End If
 
-                Dim NET_Dealer As Decimal = 9999.99D
-                If Decimal.TryParse(oRow("Dealer").ToString.Replace(",", "."), NET_Dealer) = False Then NET_Dealer = 9999.99D
-                If CDbl(NET_Dealer) = 9999.99 Then
+                Dim NET_Reseller As Decimal = 9999.99D
+                If Decimal.TryParse(oRow("Dealer").ToString.Replace(",", "."), NET_Reseller) = False Then NET_Reseller = 9999.99D
+                If NET_Reseller = 9999.99 Then
                     'SKIP!!!
                     Trace.WriteLine("Invalid Reseller Price for Article '{0}'!".FormatWith(oRow("products_model").ToString.Trim.ToUpperInvariant), "PI ICDE PreProcess")
                     Throw New ZalletoException() _
@@ -578,7 +570,7 @@ Public Class PreProcessorPlugin
 
                 Dim EndUser As Decimal = 9999.99D
                 If Decimal.TryParse(oRow("prezzoenduser").ToString.Replace(",", "."), EndUser) = False Then EndUser = 9999.99D
-                If CDbl(EndUser) = 9999.99 Then
+                If EndUser = 9999.99 Then
                     'SKIP!!!
                     Trace.WriteLine("Invalid End User Price for Article '{0}'!".FormatWith(oRow("products_model").ToString.Trim.ToUpperInvariant), "PI ICDE PreProcess")
                     Throw New ZalletoException() _
@@ -588,12 +580,12 @@ Public Class PreProcessorPlugin
                             .Severity = LogMessageEventArgs.enumSeverity.WARNING}}
                 End If
 
-                ' Despite its name, this holds the UID of the deepest web category matched or
+                ' This holds the UID of the deepest web category matched or
                 ' created so far in this row. It starts empty for every row, and each new category
                 ' links back to it. For example, with CatNome1 "Audio" and CatNome2 "Speakers",
                 ' Speakers gets WCBacklinkUID = Audio's WCUID. A blank level leaves the value
                 ' unchanged, so the next level links to the last non-blank one.
-                Dim LastBrandUID As System.Nullable(Of Guid) = Nothing
+                Dim LastCategoryUID As System.Nullable(Of Guid) = Nothing
                 Dim NewBUID As Guid = Guid.Empty
 
                 ' Brands are keyed on the first 40 characters of manufacturers_name,
@@ -612,14 +604,14 @@ Public Class PreProcessorPlugin
                     Else
                         ' The GUID is stored in braces. Guid.Parse accepts that form, so existing
                         ' brands reuse the UID they got earlier in the run.
-                        NewBUID = Guid.Parse(oXBrand.Descendants("BUID").SingleOrDefault.Value.ToString)
+                        NewBUID = Guid.Parse(oXBrand.Descendants("BUID").SingleOrDefault.Value)
                     End If
                 End If
 
                 For I As Integer = 1 To 3 'Product - Type - Subtype
 
-                    Dim Value As String = "CatNome{0}".FormatWith(I)
-                    Dim CategoryName As String = oRow(Value).ToString.Trim.Left(40)
+                    Dim ColumnName As String = "CatNome{0}".FormatWith(I)
+                    Dim CategoryName As String = oRow(ColumnName).ToString.Trim.Left(40)
 
                     Dim oCode As XElement = <Row InsertOnlyFieldList="WCDescription,WCUID,WCBacklinkUID,WCStatus"></Row>
                     If CategoryName.IsNullOrEmpty = False Then
@@ -633,11 +625,11 @@ Public Class PreProcessorPlugin
                             Dim NewWCUID As Guid = Guid.NewGuid
                             oCode.Add(<WCUID><%= "{" & NewWCUID.ToString & "}" %></WCUID>,
                                       <WCDescription><%= CategoryName %></WCDescription>)
-                            If LastBrandUID IsNot Nothing Then oCode.Add(<WCBacklinkUID>{<%= LastBrandUID.ToString %>}</WCBacklinkUID>)
-                            LastBrandUID = Guid.Parse(oCode.Descendants("WCUID").SingleOrDefault.Value.ToString)
+                            If LastCategoryUID IsNot Nothing Then oCode.Add(<WCBacklinkUID>{<%= LastCategoryUID.ToString %>}</WCBacklinkUID>)
+                            LastCategoryUID = Guid.Parse(oCode.Descendants("WCUID").SingleOrDefault.Value)
                             oWebCategories.Add(oCode)
                         Else
-                            LastBrandUID = Guid.Parse(oXCategory.Descendants("WCUID").SingleOrDefault.Value.ToString)
+                            LastCategoryUID = Guid.Parse(oXCategory.Descendants("WCUID").SingleOrDefault.Value)
                         End If
                     End If
 
@@ -653,8 +645,8 @@ Public Class PreProcessorPlugin
                                     ' Codes are handed out per run in first-seen order: "001",
                                     ' "002" and so on. ToString("000") gives four digits from 1000
                                     ' on. Numbering restarts with every import.
-                                    LastCode1 = RowCount.ToString("000")
-                                    RowCount += 1
+                                    LastCode1 = StkCategCounter.ToString("000")
+                                    StkCategCounter += 1
                                     oStkCateg.Add(<Row InsertOnlyFieldList="SCDesc">
                                                       <SCCode><%= LastCode1 %></SCCode>
                                                       <SCDesc><%= CategoryName %></SCDesc>
@@ -669,8 +661,8 @@ Public Class PreProcessorPlugin
                             Else
                                 Dim oGroup As XElement = (From x As XElement In oStkGroup.<Row> Where x.<SGDesc>.Value.Equals(CategoryName, StringComparison.InvariantCultureIgnoreCase)).SingleOrDefault
                                 If oGroup Is Nothing Then
-                                    LastCode2 = SubCounter.ToString("000")
-                                    SubCounter += 1
+                                    LastCode2 = StkGroupCounter.ToString("000")
+                                    StkGroupCounter += 1
                                     oStkGroup.Add(<Row InsertOnlyFieldList="SGDesc">
                                                       <SGCode><%= LastCode2 %></SGCode>
                                                       <SGDesc><%= CategoryName %></SGDesc>
@@ -688,8 +680,7 @@ Public Class PreProcessorPlugin
                 ' 40-character BrandCode. If no name matches, the entry with an empty Name is used
                 ' as the default. If neither exists, a plain Exception escapes the per-row Catch
                 ' and ends the whole import.
-                Dim oCalculation As SellingPriceCalculation = Nothing
-                oCalculation = (From x As SellingPriceCalculation In oPluginSettings.Calculations Where x.Name.Equals(oRow("manufacturers_name").ToString.Trim, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault
+                Dim oCalculation As SellingPriceCalculation = (From x As SellingPriceCalculation In oPluginSettings.Calculations Where x.Name.Equals(oRow("manufacturers_name").ToString.Trim, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault
                 If oCalculation Is Nothing Then
                     oCalculation = (From x As SellingPriceCalculation In oPluginSettings.Calculations Where x.Name.IsNullOrEmpty).FirstOrDefault
                     If oCalculation Is Nothing Then
@@ -712,21 +703,20 @@ Public Class PreProcessorPlugin
                 ' Example: pricedealer 80, rate 0.8, Freight 5 gives 80 / 0.8 = 100, times 0.05 =
                 ' 5.00.
                 Dim Freight As Decimal = ((NET_DealerPrice / ExchangeRate) * (0 + (oCalculation.Freight / 100))).NumRound(2)
-                Dim Freight10 As Decimal
-                Dim NET_Price As Decimal = Nothing
-                NET_Price = 0
+                Dim StdCost As Decimal
+                Dim NET_Price As Decimal = 0
 
                 'Std Cost
                 Select Case oCalculation.StdCostCalculatedOn
                     Case SellingPriceCalculation.enumZalletoPrice.Dealer
                         NET_Price = NET_DealerPrice
                     Case SellingPriceCalculation.enumZalletoPrice.Reseller
-                        NET_Price = NET_Dealer
+                        NET_Price = NET_Reseller
                     Case SellingPriceCalculation.enumZalletoPrice.EndUser
                         NET_Price = EndUser
                     Case SellingPriceCalculation.enumZalletoPrice.StdCost
                         ' Standard cost can take its source from any list price except itself.
-                        ' Selling prices may use it, since Freight10 is computed first.
+                        ' Selling prices may use it, since StdCost is computed first.
                         Throw New Exception("Standard Cost cannot be calculated on itself!")
                     Case SellingPriceCalculation.enumZalletoPrice.NULL
                         NET_Price = 0
@@ -734,22 +724,22 @@ Public Class PreProcessorPlugin
                         Throw New Exception("Unknow Calculation Source: '{0}'".FormatWith([Enum].GetName(GetType(SellingPriceCalculation.enumZalletoPrice), oCalculation.StdCostCalculatedOn)))
                 End Select
 
-                ' Freight10 is the standard cost written to StkStdCost: ((source / rate) + amount)
+                ' StdCost is the standard cost written to StkStdCost: ((source / rate) + amount)
                 ' * (1 + perc / 100), plus Freight if StdCostAddFreight is set. Example: Dealer
                 ' source 80, rate 0.8, amount 2, perc 10, freight 5.00 gives (100 + 2) * 1.1 + 5 =
                 ' 117.20.
-                Freight10 = ((((NET_Price / ExchangeRate) + oCalculation.StdCostMarkupAmount) * (1 + (oCalculation.StdCostMarkupPerc / 100))) + If(oCalculation.StdCostAddFreight = True, Freight, 0)).NumRound(2)
+                StdCost = ((((NET_Price / ExchangeRate) + oCalculation.StdCostMarkupAmount) * (1 + (oCalculation.StdCostMarkupPerc / 100))) + If(oCalculation.StdCostAddFreight = True, Freight, 0)).NumRound(2)
 
                 'Selling Price 1
                 Select Case oCalculation.SP1CalculatedOn
                     Case SellingPriceCalculation.enumZalletoPrice.Dealer
                         NET_Price = NET_DealerPrice
                     Case SellingPriceCalculation.enumZalletoPrice.Reseller
-                        NET_Price = NET_Dealer
+                        NET_Price = NET_Reseller
                     Case SellingPriceCalculation.enumZalletoPrice.EndUser
                         NET_Price = EndUser
                     Case SellingPriceCalculation.enumZalletoPrice.StdCost
-                        NET_Price = Freight10
+                        NET_Price = StdCost
                     Case SellingPriceCalculation.enumZalletoPrice.NULL
                         NET_Price = 0
                     Case Else
@@ -765,11 +755,11 @@ Public Class PreProcessorPlugin
                     Case SellingPriceCalculation.enumZalletoPrice.Dealer
                         NET_Price = NET_DealerPrice
                     Case SellingPriceCalculation.enumZalletoPrice.Reseller
-                        NET_Price = NET_Dealer
+                        NET_Price = NET_Reseller
                     Case SellingPriceCalculation.enumZalletoPrice.EndUser
                         NET_Price = EndUser
                     Case SellingPriceCalculation.enumZalletoPrice.StdCost
-                        NET_Price = Freight10
+                        NET_Price = StdCost
                     Case SellingPriceCalculation.enumZalletoPrice.NULL
                         NET_Price = 0
                     Case Else
@@ -782,11 +772,11 @@ Public Class PreProcessorPlugin
                     Case SellingPriceCalculation.enumZalletoPrice.Dealer
                         NET_Price = NET_DealerPrice
                     Case SellingPriceCalculation.enumZalletoPrice.Reseller
-                        NET_Price = NET_Dealer
+                        NET_Price = NET_Reseller
                     Case SellingPriceCalculation.enumZalletoPrice.EndUser
                         NET_Price = EndUser
                     Case SellingPriceCalculation.enumZalletoPrice.StdCost
-                        NET_Price = Freight10
+                        NET_Price = StdCost
                     Case SellingPriceCalculation.enumZalletoPrice.NULL
                         NET_Price = 0
                     Case Else
@@ -799,11 +789,11 @@ Public Class PreProcessorPlugin
                     Case SellingPriceCalculation.enumZalletoPrice.Dealer
                         NET_Price = NET_DealerPrice
                     Case SellingPriceCalculation.enumZalletoPrice.Reseller
-                        NET_Price = NET_Dealer
+                        NET_Price = NET_Reseller
                     Case SellingPriceCalculation.enumZalletoPrice.EndUser
                         NET_Price = EndUser
                     Case SellingPriceCalculation.enumZalletoPrice.StdCost
-                        NET_Price = Freight10
+                        NET_Price = StdCost
                     Case SellingPriceCalculation.enumZalletoPrice.NULL
                         NET_Price = 0
                     Case Else
@@ -814,14 +804,14 @@ Public Class PreProcessorPlugin
                 ' A zero dealer price, or a dealer price above the reseller price, zeroes all four
                 ' selling prices and logs a warning. Execution continues, so the stock row is
                 ' still written with those zeros and the computed standard cost.
-                If NET_DealerPrice = 0 OrElse NET_DealerPrice > NET_Dealer Then
+                If NET_DealerPrice = 0 OrElse NET_DealerPrice > NET_Reseller Then
                     Selling1 = 0
                     Selling2 = 0
                     Selling3 = 0
                     Selling4 = 0
 
                     RaiseEvent LogMessage(Me, New LogMessageEventArgs() _
-                            With {.Message = ("Invalid Dealer Price / Price Reseller!  Price Dealer: {0}, Price Reseller: {1}".FormatWith(NET_DealerPrice, NET_Dealer) & System.Environment.NewLine &
+                            With {.Message = ("Invalid Dealer Price / Price Reseller!  Price Dealer: {0}, Price Reseller: {1}".FormatWith(NET_DealerPrice, NET_Reseller) & System.Environment.NewLine &
                                     "Article: {0} at Row {1} will be skipped!".FormatWith(oRow("products_model").ToString.Trim.ToUpperInvariant, sRow)),
                                     .Severity = LogMessageEventArgs.enumSeverity.WARNING})
                 End If
@@ -832,13 +822,13 @@ Public Class PreProcessorPlugin
 
                 ' StkDesc is always in the insert-only list on this path. Selling prices are
                 ' appended as in the Cambium path.
-                Dim CalculateSPOnlyIfNotExists As String = "StkDesc, StkUnitDivisible, StkNomCOGS, StkNomIncome, StkNomAsset, StkNomWIP" & (If(oCalculation.SellingPrice1UpdateOnlyOnInsert = True, ", StkSelling1", "")) &
+                Dim InsertOnlyFieldList As String = "StkDesc, StkUnitDivisible, StkNomCOGS, StkNomIncome, StkNomAsset, StkNomWIP" & (If(oCalculation.SellingPrice1UpdateOnlyOnInsert = True, ", StkSelling1", "")) &
                     (If(oCalculation.SellingPrice2UpdateOnlyOnInsert = True, ", StkSelling2", "")) &
                     (If(oCalculation.SellingPrice3UpdateOnlyOnInsert = True, ", StkSelling3", "")) &
                     (If(oCalculation.SellingPrice4UpdateOnlyOnInsert = True, ", StkSelling4", ""))
 
 #Region "Stock Section"
-                oStock = <Row ImportType="Auto" InsertOnlyFieldList=<%= CalculateSPOnlyIfNotExists %> FieldsNeedingTranslation="StkCateg, StkGroup">
+                oStock = <Row ImportType="Auto" InsertOnlyFieldList=<%= InsertOnlyFieldList %> FieldsNeedingTranslation="StkCateg, StkGroup">
                              <StkStatus>1</StkStatus>
                              <StkCode><%= oRow("products_model").ToString.Trim.ToUpperInvariant %></StkCode>
                              <StkDesc><%= oRow("products_description").ToString.Trim.Left(40) %></StkDesc>
@@ -846,7 +836,7 @@ Public Class PreProcessorPlugin
                              <StkSelling2><%= Selling2 %></StkSelling2>
                              <StkSelling3><%= Selling3 %></StkSelling3>
                              <StkSelling4><%= Selling4 %></StkSelling4>
-                             <StkStdCost><%= Freight10 %></StkStdCost>
+                             <StkStdCost><%= StdCost %></StkStdCost>
                              <StkSupplier><%= SupplierCode %></StkSupplier>
                              <StkSupStkCode><%= oRow("products_model").ToString.Trim.ToUpperInvariant %></StkSupStkCode>
                              <StkUnitWeight><%= UnitWeight %></StkUnitWeight>
@@ -896,11 +886,11 @@ Public Class PreProcessorPlugin
                 oExtradata.Add(oRowNode)
 
                 'Storage Date
-                Dim MagDate As Date = Nothing
-                ' On a parse failure MagDate stays Nothing, i.e. Date.MinValue, and that value is
+                Dim ArrivalDate As Date = Nothing
+                ' On a parse failure ArrivalDate stays Nothing, i.e. Date.MinValue, and that value is
                 ' written to ArrivalDate. Only the first 10 characters are parsed, so a time part
                 ' is ignored.
-                Date.TryParseExact(oRow("dataarrivo").ToString.Trim.Left(10), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, MagDate)
+                Date.TryParseExact(oRow("dataarrivo").ToString.Trim.Left(10), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, ArrivalDate)
 
                 'Storage Items
                 Dim ItalyMag As Decimal = 0
@@ -921,7 +911,7 @@ Public Class PreProcessorPlugin
                                   <Germany><%= GermanMag %></Germany>
                               </StoreQty>
                               <Incoming><%= InArrivo %></Incoming>
-                              <ArrivalDate><%= MagDate %></ArrivalDate>
+                              <ArrivalDate><%= ArrivalDate %></ArrivalDate>
                               <LastUpdated><%= myGetDateTime() %></LastUpdated>
                           </WebData>
 
@@ -935,9 +925,9 @@ Public Class PreProcessorPlugin
 #End Region
 
                 'Web Category Item
-                If LastBrandUID.HasValue Then
+                If LastCategoryUID.HasValue Then
                     oWebCategoryItems.Add(<Row>
-                                              <WCIWCUID>{<%= LastBrandUID.ToString %>}</WCIWCUID>
+                                              <WCIWCUID>{<%= LastCategoryUID.ToString %>}</WCIWCUID>
                                               <WCIItemType>S</WCIItemType>
                                               <WCIItemCode><%= oRow("products_model").ToString.Trim.ToUpperInvariant %></WCIItemCode>
                                           </Row>)
@@ -1137,22 +1127,22 @@ Public Class PreProcessorPlugin
     End Sub
 
     Public Sub EditSettings() Implements iJ2BaseSettingsPI.EditSettings
-        Dim VShemaSettings As clsPluginSettings = Nothing
+        Dim oPluginSettings As clsPluginSettings = Nothing
 
         Dim oArgs As New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetExistingSettings, .Plugin = Me, .SettingName = "General"}
         RaiseSettingAction(oArgs)
 
         If oArgs.SettingValue IsNot Nothing Then
-            VShemaSettings = clsPluginSettings.DeserializeFromXML(oArgs.SettingValue)
+            oPluginSettings = clsPluginSettings.DeserializeFromXML(oArgs.SettingValue)
 
             ' Cancel starts True, so settings are saved only when a PropertyGridSettings handler
             ' clears it. With no handler, nothing is written.
             Dim ceArgs As New System.ComponentModel.CancelEventArgs With {.Cancel = True}
-            RaiseEvent PropertyGridSettings(VShemaSettings, ceArgs)
+            RaiseEvent PropertyGridSettings(oPluginSettings, ceArgs)
             If ceArgs.Cancel = False Then
                 ' The same event args are reused, switched to SaveSettings, with the edited
                 ' settings serialised back to XML.
-                oArgs.SettingValue = VShemaSettings.SerializeToXML
+                oArgs.SettingValue = oPluginSettings.SerializeToXML
                 oArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SaveSettings
 
                 RaiseSettingAction(oArgs)
@@ -1175,7 +1165,7 @@ Public Class PreProcessorPlugin
 #Region "Reports"
 
     Private Sub GenerateChangesReportWithPrompt()
-        Using oFORM As New frmGenerateChangesReport With {._pricing = Me}
+        Using oFORM As New frmGenerateChangesReport With {.oPI = Me}
             oFORM.ShowDialog()
         End Using
     End Sub

@@ -3,7 +3,7 @@ Imports System.Threading
 Public Class frmGenerateChangesReport
     Inherits J2.myBaseForm
 
-    Friend _pricing As PreProcessorPlugin = Nothing
+    Friend oPI As PreProcessorPlugin = Nothing
 
     Private _CTS As CancellationTokenSource = Nothing
 
@@ -17,8 +17,8 @@ Public Class frmGenerateChangesReport
     Private Sub btnGenerateChangesReport_Click(sender As Object, e As EventArgs) Handles btnGenerateChangesReport.Click
         btnGenerateChangesReport.Enabled = False
 
-        ' _pricing starts as Nothing and must be assigned before the click, or this call throws.
-        _pricing.GenerateChangesReport(Nothing, pbReportProgress)
+        ' oPI starts as Nothing and must be assigned before the click, or this call throws.
+        oPI.GenerateChangesReport(Nothing, pbReportProgress)
 
         Me.Close()
     End Sub

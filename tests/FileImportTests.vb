@@ -2,7 +2,7 @@ Imports JalriRa
 Imports MiniExcelLibs
 Imports CambiumPrice = JalriRa.CambiumSellingPriceCalculation.enumCambiumPrice
 
-''' <summary>Jobs 3, 4 and 5: Photos.xml, Cambium*.xlsx and the file dispatch.</summary>
+''' <summary>Photos.xml, Cambium*.xlsx and the file dispatch.</summary>
 Public Class FileImportTests
     ''' <summary>The source folder is the test's own: the catalogue that PreProcessData reads from it is absent.</summary>
     Private Shared Function NewHost(ParamArray Calculations() As CambiumSellingPriceCalculation) As PluginHost

@@ -3,7 +3,7 @@ Imports System.Xml.Serialization
 Imports IBS_DAL
 Imports JalriRa
 
-''' <summary>Jobs 7 and 8, started from the plug-in's menu as a user starts them.</summary>
+''' <summary>Get Images and Generate Changes Report, started from the plug-in's menu as a user starts them.</summary>
 Public Class MenuJobTests
     Implements IDisposable
 

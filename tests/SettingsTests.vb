@@ -2,7 +2,7 @@ Imports JalriRa
 Imports Price = JalriRa.SellingPriceCalculation.enumZalletoPrice
 Imports CambiumPrice = JalriRa.CambiumSellingPriceCalculation.enumCambiumPrice
 
-''' <summary>Job 6, the settings and the calculation rules they rest on; job 9, the plug-in's identity.</summary>
+''' <summary>The settings and the calculation rules they rest on; the plug-in's identity.</summary>
 Public Class SettingsTests
     Private Shared Function MenuItem(oHost As PluginHost, Text As String) As ToolStripItem
         Return oHost.Plugin.ContextMenuStrip.Items.Cast(Of ToolStripItem).Single(Function(i) i.Text = Text)

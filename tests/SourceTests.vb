@@ -1,4 +1,4 @@
-''' <summary>Job 2: PreProcessData(Nothing, Nothing, ...) reads the price list and catalogue from the settings' FTPDirectory.</summary>
+''' <summary>PreProcessData(Nothing, Nothing, ...) reads the price list and catalogue from the settings' FTPDirectory.</summary>
 Public Class SourceTests
     ''' <summary>Settings of the Acme calculation whose source is stock.csv and catalogue.csv in Directory.</summary>
     Friend Shared Function SourceSettings(Directory As String) As String

@@ -2,7 +2,7 @@ Imports JalriRa
 Imports J2BasePI
 Imports Price = JalriRa.SellingPriceCalculation.enumZalletoPrice
 
-''' <summary>Job 1: the ';' stock price list with the ',' catalogue.</summary>
+''' <summary>The ';' stock price list with the ',' catalogue.</summary>
 Public Class StockImportTests
     Private Const Header As String = "products_model;products_description;manufacturers_name;products_manufacturers_model;pricedealer;Dealer;prezzoenduser;peso;CatNome1;CatNome2;CatNome3;dataarrivo;mag_italia;mag_germania;in_arrivo"
 

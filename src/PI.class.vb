@@ -319,8 +319,8 @@ Public Class PreProcessorPlugin
                 ' Worked example: NET 1,234.50 at rate 1.1 gives EndUser 1122.27. DealerDiscount
                 ' 20 gives CostAtSupplier 897.82, Freight 5% gives 44.89, and Landed is 1122.27 +
                 ' 44.89 = 1167.16. StdCost with amount 10 and perc 25 is (897.82 + 44.89 + 10) *
-                ' 1.25 = 1190.89. A zero ExchangeRate throws DivideByZeroException, which the loop does
-                ' not catch.
+                ' 1.25 = 1190.89. A zero ExchangeRate throws DivideByZeroException, which the loop
+                ' does not catch.
                 Dim EndUser_Price As Decimal = (NET_Price / ExchangeRate).NumRound(2)
                 Dim CostAtSupplier As Decimal = (EndUser_Price * (1 - (oSPCalc.DealerDiscount / 100))).NumRound(2)
                 Dim Freight As Decimal = ((CostAtSupplier * oSPCalc.Freight) / 100).NumRound(2)
@@ -414,7 +414,8 @@ Public Class PreProcessorPlugin
                              <StkSelling4><%= Selling4 %></StkSelling4>
                              <StkStdCost><%= StdCost %></StkStdCost>
                          </Row>
-                ' With CalculateSPAndStdCost off, the row is sent without the four selling prices and StkStdCost.
+                ' With CalculateSPAndStdCost off, the row is sent without the four selling prices
+                ' and StkStdCost.
                 If oSPCalc.CalculateSPAndStdCost = False Then oStock.Elements.Where(Function(f) f.Name.LocalName.StartsWith("StkSelling") OrElse f.Name.LocalName = "StkStdCost").Remove()
                 oStocks.Add(oStock)
 
